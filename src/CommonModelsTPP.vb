@@ -159,3 +159,45 @@ Public Class PaymentStatus
     Public Property scaRedirect As String
     Public Property psuMessage As String
 End Class
+
+''' <summary>
+''' The credentials and identifiers that every request carries. Fields left Nothing drop out of
+''' the JSON body, because MerTppApi serializes with NullValueHandling.Ignore.
+''' </summary>
+Public Class MerTppBaseRequest
+    Public Property username As String
+    Public Property password As String
+    Public Property companyId As String
+    Public Property companyBu As String
+    Public Property softwareId As String
+    Public Property psuCorporateId As String
+    Public Property psuCorporateIdType As String
+    Public Property psuId As String
+    Public Property psuIdType As String
+End Class
+
+Public Class MerTppGetPaymentsRequest
+    Inherits MerTppBaseRequest
+
+    Public Property merDateFrom As DateTime
+    Public Property merDateTo As DateTime
+End Class
+
+Public Class MerTppGetPaymentStatusRequest
+    Inherits MerTppBaseRequest
+
+    Public Property merPaymentId As String
+    Public Property merERPPaymentId As String
+End Class
+
+Public Class MerTppGetAccountsRequest
+    Inherits MerTppBaseRequest
+
+    Public Property consentStatus As Integer
+End Class
+
+Public Class MerTppGetConsentUrlRequest
+    Inherits MerTppBaseRequest
+
+    Public Property debtorAccount As List(Of OwnerAccount)
+End Class
