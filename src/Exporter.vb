@@ -106,6 +106,7 @@ Public Class Exporter
         invoice.AccountingCustomerParty = CreateCustomerParty()
         'DELIVERY (Otprema)
         invoice.Delivery = CreateInvoiceDelivery()
+        invoice.PaymentMeans = CreatePaymentMeans(mRedakRacun)
 
         invoice.InvoiceLine = CreateInvoiceLines()
 
@@ -293,7 +294,7 @@ Public Class Exporter
             .PaymentMeansCode = mRedakRacun("PaymentMeansCode").ToString
             .PaymentDueDate = CStr(CDate(mRedakRacun("DATUM_PLACANJA"))) 'Datum dospijeća se stavlja ovdje kod "Uplatnica"
             Dim ModelPoziv As String = mRedakRacun("MODEL").ToString
-            If mRedakRacun("POZIV_NA_BROJ").ToString.Length > 0 AndAlso ModelPoziv.Length > 0 Then ModelPoziv = ModelPoziv & "  "
+            If mRedakRacun("POZIV_NA_BROJ").ToString.Length > 0 AndAlso ModelPoziv.Length > 0 Then ModelPoziv = ModelPoziv & " " & mRedakRacun("POZIV_NA_BROJ").ToString
             If ModelPoziv.Length > 0 Then .PaymentID = ModelPoziv
             .InstructionNote = kOpcijeTvrtka.zendaLorInvoiceOpisPlacanja
             .PayeeFinancialAccount = New PayeeFinancialAccount() With {.ID = kOpcijeTvrtka.IBAN.Replace(" ", String.Empty)}

@@ -3,6 +3,7 @@ Imports System.Xml.Serialization
 ''' <summary>
 ''' <cbc:ID schemeID="9934">ID</cbc:ID>
 ''' </summary>
+<XmlType(Namespace:="urn:oasis:names:specification:ubl:schema:xsd:CommonBasicComponents-2")>
 Public Class PartyIdentification
 #Disable Warning IDE1006 ' Naming Styles
   <XmlIgnore>
@@ -12,7 +13,7 @@ Public Class PartyIdentification
   Public Property ID As String
 
   <XmlElement("ID", Namespace:="urn:oasis:names:specification:ubl:schema:xsd:CommonBasicComponents-2")>
-  Public ReadOnly Property IDSerialized As PartyID
+  Public Property IDSerialized As PartyID
     Get
       ' A blank or whitespace ID yields Nothing, so no ID element is built.
       If String.IsNullOrWhiteSpace(ID) Then Return Nothing
@@ -29,6 +30,10 @@ Public Class PartyIdentification
       End If
       Return result
     End Get
+    Set(value As PartyID)
+      SchemeID = value.SchemeID
+      ID = value.Value
+    End Set
   End Property
 
   <Serializable()>

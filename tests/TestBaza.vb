@@ -1,6 +1,10 @@
 Imports System.IO
 Imports System.Data.SQLite
 
+' The library keeps its options and lookup tables in Module1, shared by the whole process, so
+' the tests run one at a time.
+<Assembly: Xunit.CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' A company for one test: its own folder, a database made from the shipped schema, and the
 ''' options the library reads.
