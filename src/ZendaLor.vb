@@ -1297,7 +1297,7 @@ Public Class ZendaLor
             Dim RedakDokument As DataRow = _TablicaDokumenti.NewRow
 
             Dim in_type As String = "OutgoingInvoicesData"
-            If Not xmlNode.InnerXml.Contains(in_type) Then
+            If xmlNode.Name <> in_type Then
                 in_type = "ResponseDocument"
                 If Not xmlNode.InnerXml.Contains(in_type) Then
                     MsgBox("Nova vrsta")
@@ -1470,8 +1470,8 @@ Public Class ZendaLor
         DajAdresaPosiljatelj = String.Empty
         Try
             If Not xmlNode("OutgoingInvoice")("InvoiceEnvelope")("Invoice")("cac:AccountingSupplierParty") Is Nothing Then
-                If Not xmlNode("OutgoingInvoice")("InvoiceEnvelope")("Invoice")("cac:AccountingSupplierParty")("cac:PostalAddress")("cac:AddressLine").FirstChild Is Nothing Then
-                    DajAdresaPosiljatelj = xmlNode("OutgoingInvoice")("InvoiceEnvelope")("Invoice")("cac:AccountingSupplierParty")("cac:PostalAddress")("cac:AddressLine").FirstChild.InnerText
+                If Not xmlNode("OutgoingInvoice")("InvoiceEnvelope")("Invoice")("cac:AccountingSupplierParty")("cac:Party")("cac:PostalAddress")("cac:AddressLine").FirstChild Is Nothing Then
+                    DajAdresaPosiljatelj = xmlNode("OutgoingInvoice")("InvoiceEnvelope")("Invoice")("cac:AccountingSupplierParty")("cac:Party")("cac:PostalAddress")("cac:AddressLine").FirstChild.InnerText
                 Else
                     DajAdresaPosiljatelj = String.Empty
                 End If

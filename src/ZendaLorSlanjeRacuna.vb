@@ -281,7 +281,7 @@ ByVal FULL_FILE_NAME As String, ByVal _Privitci As String, ByVal IDDokument As I
                         cmd_line &= "-oib " & OIB_SENDER & " "
                         cmd_line &= "-softwareid  " & eRacunBaza.eSoftwareID & " "
                         cmd_line &= "-filename  """ & kOpcijeLokalno.RadniDirektorij & "\invoice.xml"" "
-                        cmd_line &= "-outputdir """ & Environment.GetFolderPath(Environment.SpecialFolder.Personal) & "\inFarkturiranje_TEMP"" "
+                        cmd_line &= "-outputdir """ & kOpcijeLokalno.RadniDirektorij & """ "
 
                         .WindowStyle = ProcessWindowStyle.Hidden
                         .Arguments = cmd_line
