@@ -458,7 +458,11 @@ Public Class MerTppApi
 
     End Function
 
-    Public Function CancelPayment(Optional strUserName As String = "", Optional strPassword As String = "") As Boolean
+    ''' <summary>
+    ''' Cancels one waiting payment, found by either id as in GetPaymentStatus. True when the
+    ''' service took the call; False when it refused it (for example a payment already booked).
+    ''' </summary>
+    Public Function CancelPayment(merPaymentId As String, merERPPaymentId As String, Optional strUserName As String = "", Optional strPassword As String = "") As Boolean
         ApiMethodName = "deletePayment"
 
         If String.IsNullOrEmpty(strUserName) Then
@@ -468,9 +472,14 @@ Public Class MerTppApi
             strPassword = kOpcijeTvrtka.MerTpp_Password
         End If
 
+        Return PosaljiBezOdgovora(New MerTppGetPaymentStatusRequest With {.merPaymentId = merPaymentId, .merERPPaymentId = merERPPaymentId}, strUserName, strPassword)
     End Function
 
-    Public Function BulkPayments(Optional strUserName As String = "", Optional strPassword As String = "") As Boolean
+    ''' <summary>
+    ''' Submits a list of payments as one bulk order. True when the service took the call, False
+    ''' when it refused it.
+    ''' </summary>
+    Public Function BulkPayments(inPayments As List(Of Payment), Optional strUserName As String = "", Optional strPassword As String = "") As Boolean
         ApiMethodName = "bulkPayments"
 
         If String.IsNullOrEmpty(strUserName) Then
@@ -480,6 +489,50 @@ Public Class MerTppApi
             strPassword = kOpcijeTvrtka.MerTpp_Password
         End If
 
+        Return PosaljiBezOdgovora(New MerTppPaymentRequest With {.payments = inPayments}, strUserName, strPassword)
+    End Function
+
+    ''' <summary>
+    ''' Fills in the credentials and identifiers as the other methods do and posts the body to
+    ''' ApiMethodName. The reply body is not read: True when the service answered with a success
+    ''' status, False on a WebException (an error status or no answer at all).
+    ''' </summary>
+    Private Function PosaljiBezOdgovora(postData As MerTppBaseRequest, strUserName As String, strPassword As String) As Boolean
+        With postData
+            .username = strUserName
+            .password = strPassword
+            .companyBu = kOpcijeTvrtka.MerTpp_companyBu
+            .companyId = kOpcijeTvrtka.OIB
+            .psuCorporateId = kOpcijeTvrtka.MerTpp_psuCorporateId
+            .psuCorporateIdType = kOpcijeTvrtka.MerTpp_psuCorporateIdType
+            .psuId = kOpcijeTvrtka.MerTpp_psuId
+            .psuIdType = kOpcijeTvrtka.MerTpp_psuIdType
+            .softwareId = Me.SoftwareId
+        End With
+
+        Dim settings As JsonSerializerSettings = New JsonSerializerSettings With {
+            .Formatting = Formatting.Indented,
+            .NullValueHandling = NullValueHandling.Ignore
+        }
+
+        Dim postDataString As String = JsonConvert.SerializeObject(postData, settings)
+
+        Dim request As HttpWebRequest = HttpWebRequest.Create(Path.Combine(ApiUrl, ApiMethodName))
+        request.Method = "POST"
+        request.ContentType = "application/json"
+        request.Headers.Add("X-Request-ID", Guid.NewGuid.ToString)
+
+        request.GetRequestStream().Write(Encoding.UTF8.GetBytes(postDataString), 0, Encoding.UTF8.GetBytes(postDataString).Count)
+
+        Try
+            request.GetResponse().Close()
+            Return True
+        Catch ex As WebException
+            If Not ex.Response Is Nothing Then
+                ex.Response.Close()
+            End If
+            Return False
+        End Try
     End Function
 
     ''' <summary>
