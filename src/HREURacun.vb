@@ -131,7 +131,7 @@ End Class
 
 <XmlType(Namespace:=HREURacun.NsCbc)>
 Public Class Delivery
-    Public Property ActualDeliveryDate As String
+    <XmlElement(DataType:="date")> Public Property ActualDeliveryDate As Date
     <XmlElement(Namespace:=HREURacun.NsCac)> Public Property DeliveryLocation As DeliveryLocation
     <XmlElement(Namespace:=HREURacun.NsCac)> Public Property DeliveryParty As DeliveryParty
 End Class
@@ -149,7 +149,7 @@ End Class
 <XmlType(Namespace:=HREURacun.NsCbc)>
 Public Class PaymentMeans
     Public Property PaymentMeansCode As String
-    Public Property PaymentDueDate As String
+    <XmlElement(DataType:="date")> Public Property PaymentDueDate As Date
     Public Property InstructionNote As String
     Public Property PaymentID As String
     <XmlElement(Namespace:=HREURacun.NsCac)> Public Property PayeeFinancialAccount As PayeeFinancialAccount

@@ -25,6 +25,10 @@ Public Class ExporterTests
 
     Private Shared Function RedciArtikli() As DataRow()
         Dim t = Tablica("RBR, unitCode, InvoicedQuantity, LineExtensionAmount, Description, Naziv, SIFRA_ARTIKAL, SIFRA_ARTIKAL_KUPAC, GTIN, KPD2025, Cijena, CategoryID, POREZ_STOPA, TaxSchemeID, TaxAmount, TaxableAmount")
+        ' Amounts come from the database as numbers, not as text.
+        For Each stupac In {"InvoicedQuantity", "LineExtensionAmount", "Cijena", "POREZ_STOPA", "TaxAmount", "TaxableAmount"}
+            t.Columns(stupac).DataType = GetType(Decimal)
+        Next
         t.Rows.Add("1", "H87", "2", "20.00", "Plavi", "Olovka", "OL-1", "", "3859000000011", "32.99.12", "10.00", "S", "25", "VAT", "5.00", "20.00")
         t.Rows.Add("2", "KGM", "1", "8.00", "", "Usluga", "US-1", "", "", "", "8.00", "B", "25", "VAT", "0", "8.00")
         Return t.Select()
@@ -35,9 +39,17 @@ Public Class ExporterTests
         Dim ekstenzija As New ERacunEkstenzija(baza.ConnString, 1, 7) With {.ReferencaNarudzbenica = "NAR-3", .ReferencaUgovor = "UG-9", .ReferencaKupac = "K-1"}
         ekstenzija.Spremi()
         Dim redak = RedakRacun()
+        Dim artikli = RedciArtikli()
         Dim putanja = Path.Combine(baza.Folder, "racun.xml")
 
-        Assert.True(New Exporter(redak, RedciArtikli()).ExportHREURacun(redak, putanja))
+        ' The program runs in hr-HR, where a date prints as "31.12.2026."; UBL dates stay yyyy-MM-dd.
+        Dim kultura = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("hr-HR")
+        Try
+            Assert.True(New Exporter(redak, artikli).ExportHREURacun(redak, putanja))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = kultura
+        End Try
 
         Dim xml As New XmlDocument
         xml.Load(putanja)
@@ -61,7 +73,9 @@ Public Class ExporterTests
         Assert.Equal("9934:98765432106", daj(kupac & "cac:PartyIdentification/cbc:ID"))
         Assert.Equal("HR98765432106", daj(kupac & "cac:PartyTaxScheme/cbc:CompanyID"))
         Assert.Equal("41", daj(kupac & "cac:PostalAddress/cbc:BuildingNumber"))
+        Assert.Equal("2026-11-30", daj("/i:Invoice/cac:Delivery/cbc:ActualDeliveryDate"))
         Assert.Equal("3859000000004", daj("/i:Invoice/cac:Delivery/cac:DeliveryLocation/cbc:ID"))
+        Assert.Equal("2026-12-31", daj("/i:Invoice/cac:PaymentMeans/cbc:PaymentDueDate"))
         Assert.Equal("HR01 15-2026", daj("/i:Invoice/cac:PaymentMeans/cbc:PaymentID"))
         Assert.Equal("HR1210010051863000160", daj("/i:Invoice/cac:PaymentMeans/cac:PayeeFinancialAccount/cbc:ID"))
         Dim linija = "/i:Invoice/cac:InvoiceLine[1]/"
