@@ -121,14 +121,15 @@ Public Class ERacunRacun
 
     ''' <summary>
     ''' One attached document per file: first the document's own file, then each path of privitci
-    ''' (full paths joined with ";"), each carried in base64.
+    ''' (full paths joined with ";"), each carried in base64. Its IssueTime is 00:00:00 when no time
+    ''' is given.
     ''' </summary>
     Friend Shared Function DajPrivitke(nazivSender As String, oibSender As String, nazivPrimatelj As String, oibPrimatelj As String, broj As String, datumDokumenta As String, vrijemeDokumenta As String, datoteka As String, privitci As String) As List(Of XElement)
         Return (From f In {datoteka}.Concat((privitci & "").Split(";"c).Where(Function(p) p.Trim.Length > 0)) Select
                 <AttachedDocument xmlns="urn:oasis:names:specification:ubl:schema:xsd:AttachedDocument-2">
                     <cbc:ID><%= broj %></cbc:ID>
                     <cbc:IssueDate><%= Datum(datumDokumenta) %></cbc:IssueDate>
-                    <%= From v In Ima(vrijemeDokumenta) Select <cbc:IssueTime><%= Vrijeme(v) %></cbc:IssueTime> %>
+                    <cbc:IssueTime><%= If(Ima(vrijemeDokumenta).Any, Vrijeme(vrijemeDokumenta), "00:00:00") %></cbc:IssueTime>
                     <cbc:ParentDocumentID><%= broj %></cbc:ParentDocumentID>
                     <cac:SenderParty><cac:PartyLegalEntity><cbc:RegistrationName><%= nazivSender %></cbc:RegistrationName><cbc:CompanyID><%= oibSender %></cbc:CompanyID></cac:PartyLegalEntity></cac:SenderParty>
                     <cac:ReceiverParty><cac:PartyLegalEntity><cbc:RegistrationName><%= nazivPrimatelj %></cbc:RegistrationName><cbc:CompanyID><%= oibPrimatelj %></cbc:CompanyID></cac:PartyLegalEntity></cac:ReceiverParty>

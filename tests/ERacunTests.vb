@@ -117,7 +117,7 @@ Public Class ERacunTests
         A.Aktiviraj()
         Dim slanje As New ZendaLorSlanjeRacuna(A.Z, A.Db.ConnString)
         Dim redak = slanje.TablicaDokumenti.Rows.Add(New Object() {12})
-        Assert.True(slanje.SaljiGeneralDokument("Tvrtka A d.o.o.", OibA, "eracun@a.hr", "Tvrtka B d.o.o.", OibB, "eracun@b.hr", "U-12", "2026-03-06", "08:15:00",
+        Assert.True(slanje.SaljiGeneralDokument("Tvrtka A d.o.o.", OibA, "eracun@a.hr", "Tvrtka B d.o.o.", OibB, "eracun@b.hr", "U-12", "2026-03-06", "",
             A.Datoteka("U-12.pdf", "%PDF-1.4 ugovor U-12"), "", 12, CInt(redak("RBR")), 8, "", xml))
         Return slanje
     End Function
@@ -182,7 +182,8 @@ Public Class ERacunTests
         Assert.Equal("V8;10", File.ReadAllText(Path.Combine(mapa, "ATT", racun("Privitci").ToString)))
         Assert.Equal("specifikacija.csv", racun("Privitci"))
         Dim dokument = B.Redak(dokumentID)
-        Assert.Equal({"Tvrtka A d.o.o.", OibA, "eracun@b.hr", "U-12", "2026-03-06", "08:15:00"},
+        ' The document was sent without a time; it arrives at midnight.
+        Assert.Equal({"Tvrtka A d.o.o.", OibA, "eracun@b.hr", "U-12", "2026-03-06", "00:00:00"},
                      {dokument("NAZIV_SENDER"), dokument("OIB_SENDER"), dokument("MAIL_PRIMATELJ"), dokument("BROJ_RACUNA"), dokument("DATUM_RACUNA"), dokument("VRIJEME_RACUNA")})
         Assert.Equal("%PDF-1.4 ugovor U-12", File.ReadAllText(Path.Combine(B.Podaci, "IN", dokumentID, "U-12.pdf")))
 
