@@ -495,7 +495,8 @@ Public Class MerTppApi
     ''' <summary>
     ''' Fills in the credentials and identifiers as the other methods do and posts the body to
     ''' ApiMethodName. The reply body is not read: True when the service answered with a success
-    ''' status, False on a WebException (an error status or no answer at all).
+    ''' status, False when it answered with an error status. A service that cannot be reached
+    ''' throws to the caller, as the request stream is opened outside the Try.
     ''' </summary>
     Private Function PosaljiBezOdgovora(postData As MerTppBaseRequest, strUserName As String, strPassword As String) As Boolean
         With postData

@@ -94,7 +94,7 @@ Public Class MerTppInitPayment
                     dr(i) = r.Item(i)
                 Next
 
-                dr.Item("Opis") = DajOpis(CStr(dr.Item("DobavljacBroj")))
+                dr.Item("Opis") = DajOpis(dr.Item("DobavljacBroj").ToString)
 
                 ' This is the amount still owed. For example, Sveukupno 100.00 with Placeno 40.00
                 ' gives 60.00. If earlier payments exceed the total, it is negative.

@@ -137,14 +137,16 @@ Public Class MerTppTests
         Baza.Izvrsi("INSERT INTO Valute (ID, Sifra) VALUES (1, 'EUR')")
         Baza.Izvrsi("INSERT INTO Partneri (ID, Naziv, IBAN) VALUES (1, 'Dobavljač A', @p0), (2, 'Dobavljač B', 'HR5524020061100999999')", Dobavljac)
         Baza.Izvrsi("INSERT INTO UFakture (ID, Broj, Datum, Partner, IDValuta, Model, PozivBroj, DobavljacBroj, Sveukupno) VALUES " &
-                    "(7, 15, '2025-03-01', 1, 1, 'HR01', '15-2025', 'R-15', 100), (8, 16, '2025-03-02', 2, NULL, NULL, '16', 'R-16', 500)")
+                    "(7, 15, '2025-03-01', 1, 1, 'HR01', '15-2025', 'R-15', 100), (8, 16, '2025-03-02', 2, NULL, NULL, '16', 'R-16', 500), (9, 17, '2025-03-03', 2, NULL, NULL, NULL, NULL, 30)")
         Baza.Izvrsi("INSERT INTO UFakturePlacanje (IDUFakture, Datum, Iznos, rbr) VALUES (7, '2025-03-05', 40, 1)")
 
-        Dim init As New MerTppInitPayment(Baza.ConnString, {8, 7}, "EUR", Baza.OpcijeTvrtka)
-        Dim a = init.TablePayments.Rows(0), b = init.TablePayments.Rows(1)
+        Dim init As New MerTppInitPayment(Baza.ConnString, {8, 9, 7}, "EUR", Baza.OpcijeTvrtka)
+        Dim a = init.TablePayments.Rows(0), b = init.TablePayments.Rows(1), c = init.TablePayments.Rows(2)
         Assert.Equal(New Object() {7, "Dobavljač A", Dobavljac, "HR01 15-2025", "EUR", 100D, 40D, 60D, 2, "Račun R-15"},
                      {a!ID, a!Partner, a!IBAN, a!PozivBroj, a!ValutaString, a!Sveukupno, a!Placeno, a!Platiti, a!MaxRbrUplata, a!Opis})
         Assert.Equal(New Object() {8, "16", "EUR", 0D, 500D, 1}, {b!ID, b!PozivBroj, b!ValutaString, b!Placeno, b!Platiti, b!MaxRbrUplata})
+        ' No supplier number: the description is the configured text alone.
+        Assert.Equal(New Object() {9, "", 30D, "Račun "}, {c!ID, c!PozivBroj, c!Platiti, c!Opis})
 
         init.TableAccounts.Rows.Add(3, RacunA, "Prva banka", "EUR")
         init.IDAccount = 3
@@ -155,17 +157,17 @@ Public Class MerTppTests
             p.remittanceInformationUnstructured = CStr(r!Opis)
             placanja.Add(p)
         Next
-        Otvori(Api.Payments(placanja).scaRedirect) ' 60 fits the balance of 100, 500 then does not
+        Otvori(Api.Payments(placanja).scaRedirect) ' 60 fits the balance of 100, 500 then does not, 30 does
         Dim statusi = Api.GetPayments(Today, Today).payments
         Assert.True(init.DodajPaymentBaza(statusi))
 
-        Assert.Equal("7:ACSC:60,8:RJCT:500", Baza.Izvrsi("SELECT group_concat(IDDokument || ':' || transactionStatus || ':' || paymentAmount) FROM (SELECT * FROM EPlatiPayments ORDER BY IDDokument)"))
-        Assert.Equal("7:40:1:,7:60:2:" & statusi(0).merPaymentId, Baza.Izvrsi("SELECT group_concat(IDUFakture || ':' || Iznos || ':' || rbr || ':' || IFNULL(merPaymentId, '')) FROM (SELECT * FROM UFakturePlacanje ORDER BY ID)"))
-        Assert.Equal("7:1:1,8:0:0", Baza.Izvrsi("SELECT group_concat(ID || ':' || Placeno || ':' || (PlacenoDatum IS NOT NULL)) FROM UFakture"))
+        Assert.Equal("7:ACSC:60,8:RJCT:500,9:ACSC:30", Baza.Izvrsi("SELECT group_concat(IDDokument || ':' || transactionStatus || ':' || paymentAmount) FROM (SELECT * FROM EPlatiPayments ORDER BY IDDokument)"))
+        Assert.Equal("7:40:1:,7:60:2:" & statusi(0).merPaymentId & ",9:30:1:" & statusi(2).merPaymentId, Baza.Izvrsi("SELECT group_concat(IDUFakture || ':' || Iznos || ':' || rbr || ':' || IFNULL(merPaymentId, '')) FROM (SELECT * FROM UFakturePlacanje ORDER BY ID)"))
+        Assert.Equal("7:1:1,8:0:0,9:1:1", Baza.Izvrsi("SELECT group_concat(ID || ':' || Placeno || ':' || (PlacenoDatum IS NOT NULL)) FROM UFakture"))
 
         Dim ext As New MerTppApiExtension(Baza.ConnString, Baza.OpcijeTvrtka)
         ext.PopuniPayments()
-        Assert.Equal({"ACSC", "RJCT"}, ext.TablePayments.Rows.Cast(Of DataRow).Select(Function(r) CStr(r!transactionStatus)).OrderBy(Function(s) s))
+        Assert.Equal({"ACSC", "ACSC", "RJCT"}, ext.TablePayments.Rows.Cast(Of DataRow).Select(Function(r) CStr(r!transactionStatus)).OrderBy(Function(s) s))
     End Sub
 
     <Fact>
