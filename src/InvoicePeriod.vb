@@ -16,12 +16,15 @@ Public Class InvoicePeriod
     Public Property StartDate As Date?
 
     <Xml.Serialization.XmlElement(ElementName:="StartDate", Namespace:="urn:oasis:names:specification:ubl:schema:xsd:CommonBasicComponents-2")>
-    Public ReadOnly Property StartDateString As String
+    Public Property StartDateString As String
         Get
             ' Invariant culture keeps the yyyy-MM-dd text free of local calendars and digits.
             ' Returns Nothing when no date is set.
             StartDateString = If(StartDate Is Nothing, Nothing, StartDate.Value.ToString("yyyy-MM-dd", Globalization.CultureInfo.InvariantCulture))
         End Get
+        Set(value As String)
+            StartDate = If(String.IsNullOrEmpty(value), New Date?, Date.ParseExact(value, "yyyy-MM-dd", Globalization.CultureInfo.InvariantCulture))
+        End Set
     End Property
 
 
@@ -29,10 +32,13 @@ Public Class InvoicePeriod
     Public Property EndDate As Date?
 
     <Xml.Serialization.XmlElement(ElementName:="EndDate", Namespace:="urn:oasis:names:specification:ubl:schema:xsd:CommonBasicComponents-2")>
-    Public ReadOnly Property EndDateString As String
+    Public Property EndDateString As String
         Get
             EndDateString = If(EndDate Is Nothing, Nothing, EndDate.Value.ToString("yyyy-MM-dd", Globalization.CultureInfo.InvariantCulture))
         End Get
+        Set(value As String)
+            EndDate = If(String.IsNullOrEmpty(value), New Date?, Date.ParseExact(value, "yyyy-MM-dd", Globalization.CultureInfo.InvariantCulture))
+        End Set
     End Property
 
 

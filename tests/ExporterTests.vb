@@ -109,5 +109,9 @@ Public Class ExporterTests
         Assert.True(Exporter.ExportToFile(referenca, putanja))
         Assert.Equal(Exporter.ExportToXml(referenca), File.ReadAllText(putanja))
         Assert.False(Exporter.ExportToFile(referenca, Path.Combine(baza.Folder, "nema", "referenca.xml")))
+
+        Dim razdoblje = Exporter.ExportToXml(New InvoicePeriod With {.StartDate = New Date(2026, 11, 1), .EndDate = New Date(2026, 11, 30)})
+        Assert.Contains(">2026-11-01</StartDate>", razdoblje)
+        Assert.Contains(">2026-11-30</EndDate>", razdoblje)
     End Sub
 End Class
