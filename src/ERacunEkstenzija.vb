@@ -286,12 +286,14 @@ Public Class ERacunEkstenzija
 
     ''' <summary>
     ''' Replaces rather than updates: the delete and the insert keep a single record per IDDokument
-    ''' and VrstaDokument.
+    ''' and VrstaDokument. Both run in one transaction, so a failed insert keeps the old record.
     ''' </summary>
     Public Function Spremi() As Boolean
         Using conn As New SQLiteConnection(_ConnString)
+            Dim trans As SQLiteTransaction = Nothing
             Try
                 conn.Open()
+                trans = conn.BeginTransaction
                 Dim cmnd As New SQLiteCommand("DELETE FROM ZendaLorDodatno WHERE IDDokument = @IDDokument AND VrstaDokument = @VrstaDokument;INSERT INTO ZendaLorDodatno  (" &
                                               "RefNarudzbenica, RefOtpremnica, RefPonuda, RefUgovor, RefPrimka, RefProjekt, RefKupac, RefDatum, SifraFina, IDDokument, VrstaDokument, DeliveryID, DeliveryCity, DeliveryAdress)" &
                                               " VALUES (@RefNarudzbenica, @RefOtpremnica, @RefPonuda, @RefUgovor, @RefPrimka, @RefProjekt, @RefKupac, @RefDatum, @SifraFina, @IDDokument, @VrstaDokument, @DeliveryID, @DeliveryCity, @DeliveryAdress)", conn)
@@ -318,7 +320,9 @@ Public Class ERacunEkstenzija
                 ' Spremi doubles as the return variable. The check after the Using block reads
                 ' this value, or False after an error.
                 Spremi = cmnd.ExecuteNonQuery > 0
+                trans.Commit()
             Catch ex As Exception
+                If trans IsNot Nothing Then trans.Rollback()
                 Spremi = False
                 MsgBox("Došlo je do greške kod popunjavanja podataka !" & vbNewLine & "Opis greške : " & ex.Message)
             Finally
