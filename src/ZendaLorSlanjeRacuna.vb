@@ -194,6 +194,8 @@ Public Class ZendaLorSlanjeRacuna
             obj_ERacunRacun = Nothing
             ' Empty XML means nothing is sent and False is returned without a message.
             If strXml.Length > 0 Then
+                ' An earlier reply is removed first, so only this send's response.xml is read.
+                eRacunBaza.OcistiEDirektorij()
                 If NapraviXmlRacun(strXml, kOpcijeLokalno.RadniDirektorij & "\invoice.xml") = True Then
                     Dim pProcess As New Process
                     With pProcess.StartInfo
@@ -270,6 +272,8 @@ ByVal FULL_FILE_NAME As String, ByVal _Privitci As String, ByVal IDDokument As I
              FULL_FILE_NAME, _Privitci)
             obj_ERacunRacun = Nothing
             If strXml.Length > 0 Then
+                ' An earlier reply is removed first, so only this send's response.xml is read.
+                eRacunBaza.OcistiEDirektorij()
                 If NapraviXmlRacun(strXml, kOpcijeLokalno.RadniDirektorij & "\invoice.xml") = True Then
                     Dim pProcess As New Process
                     With pProcess.StartInfo
