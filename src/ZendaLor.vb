@@ -1283,9 +1283,9 @@ Public Class ZendaLor
 
         Dim strElectronicId As String = xmlNode("OutgoingInvoice")("ElectronicID")?.InnerText
         If String.IsNullOrEmpty(strElectronicId) Then
-            ' This fallback key is built before xmlNodeAtt is reassigned below, so any
-            ' attachment-based value comes from the previous document, or from Nothing on the
-            ' first one. Example: OIB A, number 7-1-1 and date D give the key "A7-1-1D".
+            ' The fallback key reads this document's attachment envelope. Example: OIB A, number
+            ' 7-1-1 and date D give the key "A7-1-1D".
+            xmlNodeAtt = xmlNode("OutgoingInvoice")("AttachedDocumentEnvelope")?("AttachedDocument")
             strElectronicId = DajOIBPosiljatelj(xmlNode, xmlNodeAtt) & DajBrojRacuna(xmlNode, xmlNodeAtt) & DajDatumRacuna(xmlNode, xmlNodeAtt)
         End If
         ' Throwing here aborts the caller's loop over the remaining documents, not just this one.
@@ -1549,7 +1549,7 @@ Public Class ZendaLor
     Private Function DajMailPosiljatelj(xmlNode As Xml.XmlNode) As String
         DajMailPosiljatelj = String.Empty
         Try
-            If Not xmlNode("OutgoingInvoice")("InvoiceEnvelope")("Invoice")("cac:AccountingSupplierParty")("cac:AccountingContact")("cbc:ElectronicMail") Is Nothing Then
+            If Not xmlNode("OutgoingInvoice")("InvoiceEnvelope")("Invoice")("cac:AccountingSupplierParty")("cac:AccountingContact")?("cbc:ElectronicMail") Is Nothing Then
                 DajMailPosiljatelj = xmlNode("OutgoingInvoice")("InvoiceEnvelope")("Invoice")("cac:AccountingSupplierParty")("cac:AccountingContact")("cbc:ElectronicMail").InnerText
             ElseIf Not xmlNode("OutgoingInvoice")("InvoiceEnvelope")("Invoice")("cac:AccountingSupplierParty")("cac:Party")("cac:Contact")("cbc:ElectronicMail") Is Nothing Then
                 DajMailPosiljatelj = xmlNode("OutgoingInvoice")("InvoiceEnvelope")("Invoice")("cac:AccountingSupplierParty")("cac:Party")("cac:Contact")("cbc:ElectronicMail").InnerText
@@ -1937,9 +1937,11 @@ Public Class ZendaLor
                     ' Copies field Ind of the reader into column Ind of the table. A view with
                     ' more fields than the table has columns, or with fields in another order,
                     ' puts values in the wrong columns or fails.
-                    For Ind As Integer = 0 To reader.FieldCount - 1
-                        redakDokumenti(Ind) = reader(Ind)
-                    Next
+                    If redakDokumenti IsNot Nothing Then
+                        For Ind As Integer = 0 To reader.FieldCount - 1
+                            redakDokumenti(Ind) = reader(Ind)
+                        Next
+                    End If
                     If _id_racun = -1 Then
                         TablicaDokumenti.Rows.Add(redakDokumenti)
                     ElseIf redakDokumenti IsNot Nothing Then
@@ -2020,7 +2022,7 @@ Public Class ZendaLor
     End Function
     ''' <summary>
     ''' A partner qualifies when it has an OIB, address, place and post code, plus at least one of
-    ''' Mail or EracunMail.
+    ''' Mail or EracunMail. With no row the result is True, as in ProvijeraZendaLorMozeStatus.
     ''' </summary>
     Public Function ProvijeraZendaLorPartner(redak As DataRow) As Boolean
         ProvijeraZendaLorPartner = True
@@ -2032,7 +2034,7 @@ Public Class ZendaLor
             End If
         End If
 
-        If ProvijeraZendaLorPartner Then
+        If ProvijeraZendaLorPartner AndAlso Not redak Is Nothing Then
             If redak("Mail").ToString.Length = 0 AndAlso redak("EracunMail").ToString.Length = 0 Then
                 ProvijeraZendaLorPartner = False
             End If

@@ -219,13 +219,16 @@ Public Class ERacunTests
         Preuzmi()
         Dim xml As New XmlDocument
         xml.Load(Path.Combine(B.Podaci, "IN", id, "OutgoingInvoice.xml"))
+        ' As most invoices, this one has no accounting contact: the mail comes from the supplier party's contact.
+        Dim dobavljac = xml.GetElementsByTagName("cac:AccountingSupplierParty")(0)
+        dobavljac.RemoveChild(dobavljac("cac:AccountingContact"))
 
         Dim faktura = B.Z.DodajUlazniRacun(xml.DocumentElement, id)
         Dim partner = kGlavna.TablaPartneri.Select("OIB = '" & OibA & "'").Single
-        Assert.Equal({"Tvrtka A d.o.o.", "Ilica 12a", "10000", "Zagreb", "eracun@a.hr", "Ana Anić", "HR1210010051863000160"},
+        Assert.Equal({"Tvrtka A d.o.o.", "Ilica 12a", "10000", "Zagreb", "racuni@" & OibA & ".hr", "Ana Anić", "HR1210010051863000160"},
                      {partner("Naziv"), partner("Adresa"), partner("Posta"), partner("Mjesto"), partner("Mail"), partner("Kontakt"), partner("IBAN")})
         Assert.Equal(CInt(partner("ID")), faktura.PartnerID)
-        Assert.Equal("Ana Anić|eracun@a.hr", B.Db.Izvrsi("SELECT k.Ime || '|' || k.Mail FROM Kontakti k JOIN Partneri p ON p.ID = k.IDPartner WHERE p.OIB = @p0", OibA))
+        Assert.Equal("Ana Anić|racuni@" & OibA & ".hr", B.Db.Izvrsi("SELECT k.Ime || '|' || k.Mail FROM Kontakti k JOIN Partneri p ON p.ID = k.IDPartner WHERE p.OIB = @p0", OibA))
         Assert.Equal({"R-7-1", "HR01", "7-1-2026", id}, {faktura.BrojDobavljaca, faktura.Model, faktura.PozivNaBroj, faktura.ElectronicID})
         Assert.Equal(New Date(2026, 3, 5, 10, 30, 0), faktura.Datum)
 
