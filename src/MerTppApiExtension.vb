@@ -25,9 +25,8 @@ Public Class MerTppApiExtension
         ' Initialize runs first so that the tables exist before anything else is set.
         Initialize()
         ConnString = mConnString
-        ' The default range runs from 00:00:01 on 1 January of the current year to 23:59:59 today.
-        ' A payment stamped exactly at midnight on 1 January falls outside it.
-        PaymentsFrom = New DateTime(Now.Year, 1, 1, 0, 0, 1)
+        ' The default range runs from 00:00:00 on 1 January of the current year to 23:59:59 today.
+        PaymentsFrom = New DateTime(Now.Year, 1, 1, 0, 0, 0)
         PaymentsTo = New DateTime(Now.Year, Now.Month, Now.Day, 23, 59, 59)
         ' This sets a shared module value, so every other user of Module1.kOpcijeTvrtka sees the
         ' change.
@@ -138,8 +137,10 @@ Public Class MerTppApiExtension
         ' With no qualifying rows, the database is never opened and True is returned.
         If aRowsInsert.Length > 0 Then
             Using conn As New SQLiteConnection(_ConnString)
+                Dim trans As SQLiteTransaction = Nothing
                 Try
                     conn.Open()
+                    trans = conn.BeginTransaction
                     Dim insertcmd As New SQLiteCommand(String.Empty, conn)
 
                     ' The parameters are created once and reused by the count and insert
@@ -197,13 +198,14 @@ Public Class MerTppApiExtension
                                 sqlcommand = "INSERT INTO AvansRacunPlacanje (IDAvansRacun,Datum,Iznos,entryReference, rbr) VALUES (@DocumentId,@Datum,@Iznos,@entryReference,@rbr)"
                         End Select
                         insertcmd.CommandText = sqlcommand
-                        ' No transaction wraps the loop, so rows inserted before an exception stay
-                        ' written.
                         insertcmd.ExecuteNonQuery()
                     Next
+                    trans.Commit()
                 Catch ex As Exception
                     ' Any failure ends the loop and the method returns False without passing the
-                    ' exception on.
+                    ' exception on. The transaction is rolled back, so no row of this call stays
+                    ' written.
+                    If trans IsNot Nothing Then trans.Rollback()
                     bReturn = False
                 End Try
 
