@@ -56,7 +56,7 @@ Public Class ERacunEkstenzija
 
 #End Region
 
-#Region "Properities"
+#Region "Properties"
     Private Property ConnString As String
         Get
             Return _ConnString

@@ -14,7 +14,7 @@ Imports Newtonsoft.Json
 ''' </summary>
 Public Class MerTppApi
 
-#Region "Poroperties"
+#Region "Properties"
 
     Public Property SoftwareId As String
     Public Property Production As Boolean
