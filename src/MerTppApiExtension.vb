@@ -85,7 +85,7 @@ Public Class MerTppApiExtension
         TableTransactionStatus.Rows.Add("RJCT", "Odbijeno", 1, 1)
     End Sub
     Public Function PopuniPayments() As Integer
-        Using conn As New SQLiteConnection(_ConnString)
+        Using conn As New SQLiteConnection(ConnString)
             ' Clearing first makes each call replace the earlier rows instead of appending to
             ' them.
             TablePayments.Rows.Clear()
@@ -108,9 +108,9 @@ Public Class MerTppApiExtension
                        merChangeTime,
                        scaRedirect,
                        Finished
-                    FROM EPlatiPayments WHERE Datum BETWEEN @DarumOd AND @DatumDo", conn)
+                    FROM EPlatiPayments WHERE Datum BETWEEN @DatumOd AND @DatumDo", conn)
             ' BETWEEN includes both ends of the range.
-            cmd.Parameters.AddWithValue("@DarumOd", PaymentsFrom)
+            cmd.Parameters.AddWithValue("@DatumOd", PaymentsFrom)
             cmd.Parameters.AddWithValue("@DatumDo", PaymentsTo)
             ' CloseConnection closes the connection as soon as the reader is closed.
             Dim reader = cmd.ExecuteReader(CommandBehavior.CloseConnection)
@@ -136,7 +136,7 @@ Public Class MerTppApiExtension
 
         ' With no qualifying rows, the database is never opened and True is returned.
         If aRowsInsert.Length > 0 Then
-            Using conn As New SQLiteConnection(_ConnString)
+            Using conn As New SQLiteConnection(ConnString)
                 Dim trans As SQLiteTransaction = Nothing
                 Try
                     conn.Open()
