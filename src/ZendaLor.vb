@@ -74,7 +74,7 @@ Public Class ZendaLor
     Private _ePassword As String
     Private _zendaLorExePath As String
     Private _ConnString As String
-    Private Property COnnString() As String
+    Private Property ConnString() As String
         Get
             Return _ConnString
         End Get
@@ -125,8 +125,8 @@ Public Class ZendaLor
     ''' Popuni reads _ConnString, so the connection string must be set before it. There is no Return
     ''' statement, so the result is always 0.
     ''' </summary>
-    Public Function PromijeniFirmu(m_user_name As String, m_password As String, m_COnnString As String, m_dataPathString As String) As Byte
-        _ConnString = m_COnnString
+    Public Function PromijeniFirmu(m_user_name As String, m_password As String, m_ConnString As String, m_dataPathString As String) As Byte
+        _ConnString = m_ConnString
         _PutDoRootDirektorija = m_dataPathString
 
         eUserName = m_user_name
@@ -139,7 +139,7 @@ Public Class ZendaLor
     ''' The tables must exist before Popuni fills _TablicaDokumenti. The k option fields must be set
     ''' before any download, because OcistiEDirektorij reads kOpcijeLokalno.
     ''' </summary>
-    Public Sub New(m_user_name As String, m_password As String, m_COnnString As String, m_dataPathString As String, m_zendalorexepath As String, bGlavna As Baza.Glavna, bOpcijeTvrtka As Tipovi.OpcijeTvrtka, bOpcijeOperater As Tipovi.OpcijeOperater, bOpcijeLokalno As Tipovi.OpcijeLokalno)
+    Public Sub New(m_user_name As String, m_password As String, m_ConnString As String, m_dataPathString As String, m_zendalorexepath As String, bGlavna As Baza.Glavna, bOpcijeTvrtka As Tipovi.OpcijeTvrtka, bOpcijeOperater As Tipovi.OpcijeOperater, bOpcijeLokalno As Tipovi.OpcijeLokalno)
         InicijalizirajTablice()
         _VrstaPregled = -1
 
@@ -151,7 +151,7 @@ Public Class ZendaLor
         _PreuzimanjeOd = _DatumOd
         _PreuzimanjeDo = _DatumDo
 
-        _ConnString = m_COnnString
+        _ConnString = m_ConnString
 
         _FilterElectronicID = String.Empty
         _FilterMail = String.Empty
@@ -617,8 +617,8 @@ Public Class ZendaLor
         ' as this run's answer.
         If OcistiEDirektorij() Then
 
-            Dim psi As Process = New Process()
-            With psi.StartInfo
+            Dim pProcess As Process = New Process()
+            With pProcess.StartInfo
                 ' Every switch ends with a space so the next one is separated. Only the output
                 ' directory is quoted, so a value containing a space elsewhere would be split into
                 ' two arguments by the client.
@@ -645,9 +645,9 @@ Public Class ZendaLor
 
             ' The loop spins until the client exits and has no timeout. The calling thread is busy
             ' for the whole run, and a client that never exits keeps it here.
-            psi.Start()
+            pProcess.Start()
             Do
-            Loop While Not psi.HasExited
+            Loop While Not pProcess.HasExited
 
             ' data.xml appears only on success; on failure the client writes response.xml instead.
             If File.Exists(kOpcijeLokalno.RadniDirektorij & "\data.xml") Then
@@ -685,8 +685,8 @@ Public Class ZendaLor
         _eUserOIB = m_eoib
         If OcistiEDirektorij() Then
 
-            Dim psi As Process = New Process()
-            With psi.StartInfo
+            Dim pProcess As Process = New Process()
+            With pProcess.StartInfo
                 Dim strArg As String = "-method receive "
 
                 strArg = strArg & "-id " & _eUserName & " "
@@ -706,9 +706,9 @@ Public Class ZendaLor
                 .UseShellExecute = True
             End With
 
-            psi.Start()
+            pProcess.Start()
             Do
-            Loop While Not psi.HasExited
+            Loop While Not pProcess.HasExited
 
             If File.Exists(kOpcijeLokalno.RadniDirektorij & "\invoicearray.xml") Then
                 DokumentOdgovor = New Xml.XmlDocument
@@ -1452,8 +1452,8 @@ Public Class ZendaLor
     Private Function DajNazivPosiljatelj(xmlNode As Xml.XmlNode, xmlNodeAtt1 As Xml.XmlNode) As String
         DajNazivPosiljatelj = String.Empty
         Try
-            If xmlNodeAtt1 IsNot Nothing AndAlso Not xmlNodeAtt("cac:SenderParty")("cac:PartyLegalEntity")("cbc:RegistrationName") Is Nothing Then
-                DajNazivPosiljatelj = xmlNodeAtt("cac:SenderParty")("cac:PartyLegalEntity")("cbc:RegistrationName").InnerText
+            If xmlNodeAtt1 IsNot Nothing AndAlso Not xmlNodeAtt1("cac:SenderParty")("cac:PartyLegalEntity")("cbc:RegistrationName") Is Nothing Then
+                DajNazivPosiljatelj = xmlNodeAtt1("cac:SenderParty")("cac:PartyLegalEntity")("cbc:RegistrationName").InnerText
             ElseIf Not xmlNode("OutgoingInvoice")("InvoiceEnvelope")("Invoice")("cac:AccountingSupplierParty")("cac:Party") Is Nothing Then
                 If Not xmlNode("OutgoingInvoice")("InvoiceEnvelope")("Invoice")("cac:AccountingSupplierParty")("cac:Party")("cac:PartyName") Is Nothing Then
                     DajNazivPosiljatelj = xmlNode("OutgoingInvoice")("InvoiceEnvelope")("Invoice")("cac:AccountingSupplierParty")("cac:Party")("cac:PartyName").FirstChild.InnerText
@@ -2061,10 +2061,10 @@ Public Class ZendaLor
     Public Function EDokumentPopuniMjeru(RedakArtikal As DataRow, NazivMjera As String) As Boolean
         EDokumentPopuniMjeru = True
 
-        Dim RedoviPorez() As DataRow = kGlavna.TablaMjere.Select("Naziv = '" & NazivMjera & "'")
-        If RedoviPorez.Length = 1 Then
-            If RedoviPorez(0)("XMLOznaka").ToString.Length > 0 Then
-                RedakArtikal("unitCode") = RedoviPorez(0)("XMLOznaka")
+        Dim RedoviMjera() As DataRow = kGlavna.TablaMjere.Select("Naziv = '" & NazivMjera & "'")
+        If RedoviMjera.Length = 1 Then
+            If RedoviMjera(0)("XMLOznaka").ToString.Length > 0 Then
+                RedakArtikal("unitCode") = RedoviMjera(0)("XMLOznaka")
                 EDokumentPopuniMjeru = True
             Else
                 RedakArtikal("unitCode") = "H87"
