@@ -194,17 +194,17 @@ Public Class Exporter
 
         If kOpcijeTvrtka.GLN.Length > 0 Then supplierParty.Party.EndpointID = New EndpointID() With {.SchemeID = "GLN", .Value = kOpcijeTvrtka.GLN}
 
-        Dim DajStreetName As String = String.Empty
-        Dim DajBuilding As String = String.Empty
+        Dim StreetName As String = String.Empty
+        Dim BuildingNumber As String = String.Empty
 
         ' When the house number is stored separately, the full Adresa is used as the street.
         ' Otherwise both parts are split from Adresa.
         If kOpcijeTvrtka.AdresaKBR.Length > 0 Then
-            DajBuilding = kOpcijeTvrtka.AdresaKBR
-            DajStreetName = kOpcijeTvrtka.Adresa
+            BuildingNumber = kOpcijeTvrtka.AdresaKBR
+            StreetName = kOpcijeTvrtka.Adresa
         Else
-            DajStreetName = DajAdresaSubstring(kOpcijeTvrtka.Adresa, True)
-            DajBuilding = DajAdresaSubstring(kOpcijeTvrtka.Adresa, False)
+            StreetName = DajAdresaSubstring(kOpcijeTvrtka.Adresa, True)
+            BuildingNumber = DajAdresaSubstring(kOpcijeTvrtka.Adresa, False)
         End If
 
         supplierParty.Party.PartyName = New PartyName() With {.Name = kOpcijeTvrtka.NazivTvrtke}
@@ -212,8 +212,8 @@ Public Class Exporter
         supplierParty.Party.PartyTaxScheme = New PartyTaxScheme() With {.CompanyID = kOpcijeTvrtka.OIB, .TaxScheme = New TaxScheme() With {.ID = kOpcijeTvrtka.zendaLorTaxSchemeId}}
 
         supplierParty.Party.PartyLegalEntity = New PartyLegalEntity() With {.RegistrationName = kOpcijeTvrtka.NazivTvrtke, .CompanyID = kOpcijeTvrtka.OIB, .CompanyLegalForm = kOpcijeTvrtka.zendaLorCompanyLegalForm}
-        supplierParty.Party.PostalAddress = New PostalAddress() With {.StreetName = DajStreetName,
-                                                                  .BuildingNumber = DajBuilding,
+        supplierParty.Party.PostalAddress = New PostalAddress() With {.StreetName = StreetName,
+                                                                  .BuildingNumber = BuildingNumber,
                                                                   .CityName = kOpcijeTvrtka.Sjediste,
                                                                   .PostalZone = kOpcijeTvrtka.Posta,
                                                                   .Country = New Country() With {.IdentificationCode = kOpcijeTvrtka.zendaLorCountryCode},
@@ -233,12 +233,12 @@ Public Class Exporter
     Private Function CreateCustomerParty() As AccountingCustomerParty
 
         Dim customerParty As New AccountingCustomerParty()
-        Dim DajStreetName As String = String.Empty
-        Dim DajBuilding As String = String.Empty
+        Dim StreetName As String = String.Empty
+        Dim BuildingNumber As String = String.Empty
 
 
-        DajStreetName = DajAdresaSubstring(mRedakRacun("ADRESA_PRIMATELJ").ToString, True)
-        DajBuilding = DajAdresaSubstring(mRedakRacun("ADRESA_PRIMATELJ").ToString, False)
+        StreetName = DajAdresaSubstring(mRedakRacun("ADRESA_PRIMATELJ").ToString, True)
+        BuildingNumber = DajAdresaSubstring(mRedakRacun("ADRESA_PRIMATELJ").ToString, False)
 
         customerParty.Party.PartyName = New PartyName() With {.Name = mRedakRacun("NAZIV_PRIMATELJ").ToString}
         customerParty.Party.EndpointID = New EndpointID() With {.SchemeID = "9934", .Value = mRedakRacun("OIB_PRIMATELJ").ToString}
@@ -259,8 +259,8 @@ Public Class Exporter
         End If
 
 
-        customerParty.Party.PostalAddress = New PostalAddress() With {.StreetName = DajStreetName,
-                                                                    .BuildingNumber = DajBuilding,
+        customerParty.Party.PostalAddress = New PostalAddress() With {.StreetName = StreetName,
+                                                                    .BuildingNumber = BuildingNumber,
                                                                     .CityName = mRedakRacun("SJEDISTE_PRIMATELJ").ToString,
                                                                     .PostalZone = mRedakRacun("POSTA_PRIMATELJ").ToString,
                                                                     .Country = New Country() With {.IdentificationCode = IIf(mRedakRacun("PartyCountryCode").ToString.Length = 2, mRedakRacun("PartyCountryCode").ToString, kOpcijeTvrtka.zendaLorCountryCode)},
@@ -277,9 +277,9 @@ Public Class Exporter
         Dim _delivery As New Delivery
 
         With _delivery
-            ' A DBNull date makes CStr throw. That aborts the whole export through the catch in
+            ' A DBNull date makes CDate throw. That aborts the whole export through the catch in
             ' ExportHREURacun.
-            .ActualDeliveryDate = CStr(mRedakRacun("DATUM_OTPREME"))
+            .ActualDeliveryDate = CDate(mRedakRacun("DATUM_OTPREME"))
             ' The delivery location is added only when a DeliveryID exists.
             If mRedakRacun("DeliveryID").ToString.Length > 0 Then .DeliveryLocation = New DeliveryLocation() With {.ID = New EndpointID() With {.Value = mRedakRacun("DeliveryID").ToString, .SchemeID = "0088"}}
             .DeliveryParty = New DeliveryParty() With {.PartyName = New PartyName With {.Name = mRedakRacun("NAZIV_PRIMATELJ").ToString}}
@@ -292,7 +292,7 @@ Public Class Exporter
         Dim paymentMeans As PaymentMeans = New PaymentMeans()
         With paymentMeans
             .PaymentMeansCode = mRedakRacun("PaymentMeansCode").ToString
-            .PaymentDueDate = CStr(CDate(mRedakRacun("DATUM_PLACANJA"))) 'Datum dospijeća se stavlja ovdje kod "Uplatnica"
+            .PaymentDueDate = CDate(mRedakRacun("DATUM_PLACANJA")) 'Datum dospijeća se stavlja ovdje kod "Uplatnica"
             Dim ModelPoziv As String = mRedakRacun("MODEL").ToString
             If mRedakRacun("POZIV_NA_BROJ").ToString.Length > 0 AndAlso ModelPoziv.Length > 0 Then ModelPoziv = ModelPoziv & " " & mRedakRacun("POZIV_NA_BROJ").ToString
             If ModelPoziv.Length > 0 Then .PaymentID = ModelPoziv
@@ -354,18 +354,18 @@ Public Class Exporter
             If RedakArtikla("KPD2025").ToString.Length > 0 Then invoiceLine.Item.CommodityClassification = New CommodityClassification() With {.ItemClassificationCode = New ItemClassificationCode() With {.ListID = "KPD", .ListVersionID = "2025", .ListAgencyID = "HR", .Value = RedakArtikla("KPD2025").ToString}}
 
 
-            Dim ClassifiedTaxTotal As TaxCategory
+            Dim ClassifiedTaxCategory As TaxCategory
             ' Rows with category "B" are written as category "AE" at 0% with a reverse charge
             ' exemption reason. The stored rate is ignored for them.
             If Not RedakArtikla("CategoryID").ToString = "B" Then 'hzzo ima drukčiji taxcategory
-                ClassifiedTaxTotal = New TaxCategory() With {
+                ClassifiedTaxCategory = New TaxCategory() With {
                         .ID = RedakArtikla("CategoryID").ToString,
                         .Percent = CDec(RedakArtikla("POREZ_STOPA")),
                         .TaxScheme = New TaxScheme() With {.ID = RedakArtikla("TaxSchemeID").ToString}}
 
             Else
 
-                ClassifiedTaxTotal = New TaxCategory() With {
+                ClassifiedTaxCategory = New TaxCategory() With {
                         .ID = "AE",
                         .Percent = 0,
                         .TaxExemptionReason = "Prijenos porezne obveze",
@@ -374,7 +374,7 @@ Public Class Exporter
 
             ' The same TaxCategory instance is also used by the line's TaxSubtotal, so a later
             ' change to it shows up in both places.
-            invoiceLine.Item.ClassifiedTaxCategory = ClassifiedTaxTotal
+            invoiceLine.Item.ClassifiedTaxCategory = ClassifiedTaxCategory
 
             ' The line TaxAmount and its single subtotal read the same column, so the two amounts
             ' always agree.
@@ -382,7 +382,7 @@ Public Class Exporter
 
             Dim taxSubtotal As New TaxSubtotal() With {
                     .TaxAmount = New Amount() With {.currencyID = CurrencyID, .Value = CDec(RedakArtikla("TaxAmount"))},
-                    .TaxCategory = ClassifiedTaxTotal}
+                    .TaxCategory = ClassifiedTaxCategory}
 
             ' For category "B" rows TaxableAmount is left out of the subtotal, while TaxAmount is
             ' still written.
@@ -398,8 +398,8 @@ Public Class Exporter
     End Function
 
     Private Function CreateTaxTotal() As TaxTotal
-        Dim order As New TaxTotal()
-        Return order
+        Dim taxTotal As New TaxTotal()
+        Return taxTotal
     End Function
 
     Private Function CreateLegalMonetaryTotal() As LegalMonetaryTotal
