@@ -8,7 +8,6 @@
 Public Class ERacunRacun
     Public Function DajXmlRacunInvoice(RedakRacun As DataRow, RedciArtikli() As DataRow, RedciPorezi() As DataRow) As String
         Dim s = Function(stupac As String) RedakRacun(stupac).ToString
-        Dim t As Tipovi.OpcijeTvrtka = kOpcijeTvrtka
         Dim valuta As String = s("VALUTA")
         Dim nsCac As XNamespace = GetXmlNamespace(cac)
         ' Line discounts sit in their lines; POPUST is the document's own discount, so the lines
@@ -39,7 +38,7 @@ Public Class ERacunRacun
                         <%= From v In Ima(s("RefUgovor")) Select <cac:ContractDocumentReference><cbc:ID><%= v %></cbc:ID></cac:ContractDocumentReference> %>
                         <%= From v In Ima(s("RefProjekt")) Select <cac:ProjectReference><cbc:ID><%= v %></cbc:ID></cac:ProjectReference> %>
                         <cac:AccountingSupplierParty>
-                            <%= Stranka(s("NAZIV_SENDER"), s("OIB_SENDER"), t.DajPunuAdresu, t.Posta, t.Sjediste, t.GLN, t.OdgovornaOsoba, t.Mail) %>
+                            <%= Stranka(s("NAZIV_SENDER"), s("OIB_SENDER"), kOpcijeTvrtka.DajPunuAdresu, kOpcijeTvrtka.Posta, kOpcijeTvrtka.Sjediste, kOpcijeTvrtka.GLN, kOpcijeTvrtka.OdgovornaOsoba, kOpcijeTvrtka.Mail) %>
                             <cac:AccountingContact><cbc:ElectronicMail><%= s("MAIL_SENDER") %></cbc:ElectronicMail></cac:AccountingContact>
                         </cac:AccountingSupplierParty>
                         <cac:AccountingCustomerParty>
@@ -54,7 +53,7 @@ Public Class ERacunRacun
                                         <cac:Address>
                                             <%= From l In Ima(s("DeliveryAdress")) Select <cbc:StreetName><%= l %></cbc:StreetName> %>
                                             <%= From l In Ima(s("DeliveryCity")) Select <cbc:CityName><%= l %></cbc:CityName> %>
-                                            <cac:Country><cbc:IdentificationCode><%= t.zendaLorCountryCode %></cbc:IdentificationCode></cac:Country>
+                                            <cac:Country><cbc:IdentificationCode><%= kOpcijeTvrtka.zendaLorCountryCode %></cbc:IdentificationCode></cac:Country>
                                         </cac:Address>
                                     </cac:DeliveryLocation> %>
                                 <cac:DeliveryParty><cac:PartyName><cbc:Name><%= s("NAZIV_PRIMATELJ") %></cbc:Name></cac:PartyName></cac:DeliveryParty>
@@ -63,9 +62,9 @@ Public Class ERacunRacun
                             <cbc:PaymentMeansCode>30</cbc:PaymentMeansCode>
                             <%= From v In Ima(s("DATUM_PLACANJA")) Select <cbc:PaymentDueDate><%= Datum(v) %></cbc:PaymentDueDate> %>
                             <%= From v In Ima(s("POZIV_NA_BROJ")) Select <cbc:InstructionID><%= v %></cbc:InstructionID> %>
-                            <%= From v In Ima(t.zendaLorInvoiceOpisPlacanja) Select <cbc:InstructionNote><%= v %></cbc:InstructionNote> %>
+                            <%= From v In Ima(kOpcijeTvrtka.zendaLorInvoiceOpisPlacanja) Select <cbc:InstructionNote><%= v %></cbc:InstructionNote> %>
                             <%= From v In Ima(s("MODEL")) Select <cbc:PaymentID><%= v %></cbc:PaymentID> %>
-                            <cac:PayeeFinancialAccount><cbc:ID><%= t.IBAN.Replace(" ", String.Empty) %></cbc:ID></cac:PayeeFinancialAccount>
+                            <cac:PayeeFinancialAccount><cbc:ID><%= kOpcijeTvrtka.IBAN.Replace(" ", String.Empty) %></cbc:ID></cac:PayeeFinancialAccount>
                         </cac:PaymentMeans>
                         <cac:TaxTotal>
                             <cbc:TaxAmount currencyID=<%= valuta %>><%= Iznos(RedakRacun("IZNOS_POREZA")) %></cbc:TaxAmount>
