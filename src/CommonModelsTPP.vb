@@ -43,24 +43,24 @@ Public Class MerTppErrorResponse
     ''' null or empty; with all three empty it returns an empty string.
     ''' </summary>
     Public Function ErrorString() As String
-        Dim sb As String = String.Empty
+        Dim result As String = String.Empty
         If Not String.IsNullOrEmpty(title) Then
             ' A line break goes only between sections, so the text never starts or ends with
             ' one.
-            If sb.Length > 0 Then sb &= Environment.NewLine
+            If result.Length > 0 Then result &= Environment.NewLine
             ' Example: title "Timeout" and code "7" give "Title :", a new line, ten spaces and
             ' "Timeout", then a new line, "Code :", a new line, ten spaces and "7".
-            sb &= "Title :" & Environment.NewLine & "          " & title
+            result &= "Title :" & Environment.NewLine & "          " & title
         End If
         If Not String.IsNullOrEmpty(detail) Then
-            If sb.Length > 0 Then sb &= Environment.NewLine
-            sb &= "Detail :" & Environment.NewLine & "          " & detail
+            If result.Length > 0 Then result &= Environment.NewLine
+            result &= "Detail :" & Environment.NewLine & "          " & detail
         End If
         If Not String.IsNullOrEmpty(code) Then
-            If sb.Length > 0 Then sb &= Environment.NewLine
-            sb &= "Code :" & Environment.NewLine & "          " & code
+            If result.Length > 0 Then result &= Environment.NewLine
+            result &= "Code :" & Environment.NewLine & "          " & code
         End If
-        Return sb
+        Return result
     End Function
 End Class
 
