@@ -170,9 +170,9 @@ Public Class ZendaLorSlanjeRacuna
         ' Always returns 0.
         Return 0
     End Function
-    Public Sub New(ByVal m_zendaLorBAza As ZendaLor, ByVal m_conn_string As String)
+    Public Sub New(ByVal m_zendaLorBaza As ZendaLor, ByVal m_conn_string As String)
         InicijalizirajTablice()
-        eRacunBaza = m_zendaLorBAza
+        eRacunBaza = m_zendaLorBaza
         Me.ConnString = m_conn_string
     End Sub
     Public Function SaljiXMLInvoice(ByVal RedakRacun As DataRow, ByVal vrsta As Integer, ByRef strXml As String) As Boolean
@@ -266,11 +266,11 @@ ByVal FULL_FILE_NAME As String, ByVal _Privitci As String, ByVal IDDokument As I
         Dim strUpozorenje As String = "Došlo je do greške kod slanja dokumenta !"
         _TrenutniElectronicID = String.Empty
         Try
-            Dim obj_ERacunRacun As New ERacunGeneralDokument
-            strXml = obj_ERacunRacun.DajXmlGeneralDocument(NAZIV_SENDER, OIB_SENDER, MAIL_SENDER, _
+            Dim obj_ERacunGeneralDokument As New ERacunGeneralDokument
+            strXml = obj_ERacunGeneralDokument.DajXmlGeneralDocument(NAZIV_SENDER, OIB_SENDER, MAIL_SENDER, _
              NAZIV_PRIMATELJ, OIB_PRIMATELJ, MAIL_PRIMATELJ, BROJ_RACUNA, DATUM_RACUNA, VRIJEME_RACUNA, _
              FULL_FILE_NAME, _Privitci)
-            obj_ERacunRacun = Nothing
+            obj_ERacunGeneralDokument = Nothing
             If strXml.Length > 0 Then
                 ' An earlier reply is removed first, so only this send's response.xml is read.
                 eRacunBaza.OcistiEDirektorij()
